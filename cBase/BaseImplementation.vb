@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' What every ERP side shares: the syncs that move pending eSFA documents through the ERP side's
 ''' Send methods, the lookups on the eSFA database, the log and the UI line. Table names take their

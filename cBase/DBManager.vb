@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' Runs SQL on the eSFA database through Npgsql, with the connection string named "eSFA" in the
 ''' program's configuration. Values go in as the parameters @p0, @p1, ... in the order given.

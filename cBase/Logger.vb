@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Appends timestamped lines to a log file beside the program, named after it (cERP01.log).
 ''' </summary>

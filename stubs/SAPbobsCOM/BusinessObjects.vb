@@ -1,7 +1,6 @@
 ' Stand-in for the ERP's DI API business objects: only the members that Sapb1.vb uses. Add refuses
 ' what the ERP itself would refuse (no connection, a CardCode not in ocrd, a line with no ItemCode
 ' or with a quantity of 0 or less); otherwise the company numbers the object and prints it.
-Imports System.Globalization
 
 ''' <summary>An object that Add hands to the company.</summary>
 Public MustInherit Class ErpObject

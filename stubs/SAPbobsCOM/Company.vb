@@ -2,8 +2,6 @@
 ' the ERP and is not to be had here. Connect opens the company database with Npgsql; what the
 ' business objects add is checked as the ERP would, numbered, and printed on one line. Licensing,
 ' the ERP user and the server type are stored only.
-Imports System.Globalization
-Imports Npgsql
 
 Public Class Company
     Private _connection As NpgsqlConnection
