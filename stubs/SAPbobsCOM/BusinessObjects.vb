@@ -54,6 +54,12 @@ Friend Class ErpLines
         Items.Add(line)
         Current = Items.Count - 1
     End Sub
+
+    Friend ReadOnly Property CurrentLine As ErpLine
+        Get
+            Return Items(Current)
+        End Get
+    End Property
 End Class
 
 ''' <summary>The current line of its list; its owner reaches it through the list.</summary>
@@ -134,7 +140,7 @@ Public Class Documents
 
     Public ReadOnly Property Lines As Document_Lines
         Get
-            Return _lines.Items(_lines.Current)
+            Return _lines.CurrentLine
         End Get
     End Property
 
@@ -158,7 +164,7 @@ Public Class Document_Lines
 
     Public ReadOnly Property SerialNumbers As SerialNumbers
         Get
-            Return _serials.Items(_serials.Current)
+            Return _serials.CurrentLine
         End Get
     End Property
 End Class
@@ -188,7 +194,7 @@ Public Class StockTransfer
 
     Public ReadOnly Property Lines As StockTransfer_Lines
         Get
-            Return _lines.Items(_lines.Current)
+            Return _lines.CurrentLine
         End Get
     End Property
 
@@ -231,13 +237,13 @@ Public Class Payments
 
     Public ReadOnly Property Invoices As Payments_Invoices
         Get
-            Return _invoices.Items(_invoices.Current)
+            Return _invoices.CurrentLine
         End Get
     End Property
 
     Public ReadOnly Property Checks As Payments_Checks
         Get
-            Return _checks.Items(_checks.Current)
+            Return _checks.CurrentLine
         End Get
     End Property
 
@@ -267,7 +273,7 @@ Public Class JournalEntries
 
     Public ReadOnly Property Lines As JournalEntries_Lines
         Get
-            Return _lines.Items(_lines.Current)
+            Return _lines.CurrentLine
         End Get
     End Property
 End Class

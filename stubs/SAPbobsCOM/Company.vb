@@ -108,7 +108,7 @@ Public Class Company
             Dim value As Object = prop.GetValue(values)
             Dim line = TryCast(value, ErpLine)
             If line IsNot Nothing Then
-                Dim items = line.Owner.Items.Select(Function(item) Describe(item))
+                Dim items = line.Owner.Items.Select(Function(item) Describe(item)).ToList()
                 If items.Any(Function(item) item <> "") Then parts.Add(prop.Name & "=[{" & String.Join("}, {", items) & "}]")
             ElseIf value IsNot Nothing AndAlso Not (prop.PropertyType.IsValueType AndAlso value.Equals(Activator.CreateInstance(prop.PropertyType))) Then
                 Dim text As String = Convert.ToString(value, CultureInfo.InvariantCulture)
