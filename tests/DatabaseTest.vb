@@ -53,6 +53,11 @@ Public MustInherit Class DatabaseTest
         Return writer.ToString()
     End Function
 
+    ''' <summary>The one line of the output that starts with prefix, such as "oInvoices 1 ".</summary>
+    Protected Shared Function Posted(ByVal output As String, ByVal prefix As String) As String
+        Return output.Split(vbLf).Single(Function(line) line.StartsWith(prefix))
+    End Function
+
     Protected Shared Function ConnectedErp() As Sapb1
         Dim erp As New Sapb1()
         erp.ConnectErp()

@@ -24,12 +24,12 @@ Public Class DocumentSyncTests
 
         Assert.Equal(0, exitCode)
         Assert.Contains("[0] Sincronizacion de facturas finalizado", output)
-        Dim posted = output.Split(vbLf).Single(Function(line) line.StartsWith("oInvoices 1 "))
-        Assert.Contains("Series=12 ", posted)
-        Assert.Contains("Project=AG01 ", posted)
+        Dim invoice = Posted(output, "oInvoices 1 ")
+        Assert.Contains("Series=12 ", invoice)
+        Assert.Contains("Project=AG01 ", invoice)
         Assert.Contains("{ItemCode=ART1 Quantity=2 PriceAfterVAT=150 TaxCode=IVA TaxLiable=tYES WTLiable=tYES WarehouseCode=B01 ProjectCode=AG01}, " &
                         "{ItemCode=ART2 Quantity=1 PriceAfterVAT=50 TaxCode=IVA TaxLiable=tYES WTLiable=tYES WarehouseCode=B02 ProjectCode=AG01 " &
-                        "SerialNumbers=[{BaseLineNumber=1 InternalSerialNumber=S-9 SystemSerialNumber=9001}]}", posted)
+                        "SerialNumbers=[{BaseLineNumber=1 InternalSerialNumber=S-9 SystemSerialNumber=9001}]}", invoice)
         Assert.Equal("1|1|", Query("SELECT esfa_status, vm_reference, erp_comments FROM dbo.t_invoice"))
     End Sub
 
@@ -42,11 +42,11 @@ Public Class DocumentSyncTests
         Dim output = Console(Sub() result = ConnectedErp().SyncInvoices())
 
         Assert.Equal("[0] Sincronizacion de facturas finalizado", result)
-        Dim debitMemo = output.Split(vbLf).Single(Function(line) line.StartsWith("oInvoices 1 "))
+        Dim debitMemo = Posted(output, "oInvoices 1 ")
         Assert.Contains("DocumentSubType=bod_DebitMemo Series=20 ", debitMemo)
         Assert.DoesNotContain(" Project=", debitMemo)
         Assert.DoesNotContain("TaxLiable", debitMemo)
-        Dim canceled = output.Split(vbLf).Single(Function(line) line.StartsWith("oInvoices 2 "))
+        Dim canceled = Posted(output, "oInvoices 2 ")
         Assert.EndsWith("Lines=[{ItemCode=ANULADO Quantity=1 TaxCode=IVA TaxLiable=tYES WTLiable=tYES WarehouseCode=B01}]", canceled.TrimEnd())
         Dim rows = Query("SELECT doc_entry, esfa_status, vm_reference, erp_comments FROM dbo.t_invoice ORDER BY doc_entry").Split(vbLf)
         Assert.Equal({"1|1|1|", "2|1|2|"}, rows.Take(2))
@@ -75,7 +75,7 @@ Public Class DocumentSyncTests
         Dim result As String = Nothing
         Dim output = Console(Sub() result = erp.SyncSalesOrders())
         Assert.Equal("[0] Sincronizacion de ordenes de venta finalizado", result)
-        Dim order = output.Split(vbLf).Single(Function(line) line.StartsWith("oOrders 1 "))
+        Dim order = Posted(output, "oOrders 1 ")
         Assert.Contains("NumAtCard=P-7 CardCode=C001 SalesPersonCode=5 ", order)
         Assert.Contains("Lines=[{ItemCode=ART1 Quantity=3 PriceAfterVAT=20 TaxCode=IVA TaxLiable=tYES WTLiable=tYES WarehouseCode=B01}]", order)
         Assert.Equal("1|1", Query("SELECT esfa_status, vm_reference FROM dbo.t_sale_order"))
@@ -83,7 +83,7 @@ Public Class DocumentSyncTests
 
         SetSetting("SendPureSalesOrder", "0")
         output = Console(Sub() erp.SyncSalesOrders())
-        Dim draft = output.Split(vbLf).Single(Function(line) line.StartsWith("oDrafts 2 "))
+        Dim draft = Posted(output, "oDrafts 2 ")
         Assert.Contains("DocObjectCode=oStockTransfer ", draft)
         Assert.Contains("CardCode=C-TRASLADOS ", draft)
         Assert.Contains("U_TipoPoliza=3 U_bodegaorigenESFA=B01 U_rutaESFA=R1 ", draft)

@@ -15,10 +15,6 @@ Public Class PaymentSyncTests
                 $"INSERT INTO dbo.t_bank_deposit_row VALUES ({docEntry}, 'BAC', '123', 'R{docEntry}', {cashSum}, {cashSum}, '2026-12-05', '1010', '1', NULL)")
     End Sub
 
-    Private Shared Function Posted(ByVal output As String, ByVal prefix As String) As String
-        Return output.Split(vbLf).Single(Function(line) line.StartsWith(prefix))
-    End Function
-
     <Fact>
     Public Sub StartSendsPaymentsWithTheirInvoices()
         Execute("INSERT INTO dbo.t_payment (doc_entry, series, doc_num, card_code, doc_date, gl_account, comments, deposit_bol, esfa_status) VALUES " &
