@@ -162,10 +162,9 @@ Public Class Sapb1
                                     oldfactserie = drFact("inv_serie").ToString
                                     oldfactnumber = drFact("inv_doc_num").ToString
                                     str2 = "|"
-                                    ' totapply is subtracted after the retry loop whatever its
-                                    ' outcome, so later invoices receive only what remains of the
-                                    ' deposit.
-                                    pending = pending - totapply
+                                    ' totapply is subtracted only when its payment was posted, so
+                                    ' later invoices receive what remains of the deposit.
+                                    If retValue <> "0" Then pending = pending - totapply
                                     If pending <= 0 Then
                                         Exit For
                                     End If
@@ -185,8 +184,9 @@ Public Class Sapb1
                             sbMsg.Length = 0
                             sbMsg.Append(" UPDATE " & ConfigurationManager.AppSettings("eSFADB") & ".dbo.t_bank_deposit_row ")
                             ' SomethingToDo counts deposit rows with status '1'. Writing '2' here,
-                            ' or '0' on failure, takes the row out of that count.
-                            sbMsg.Append(" SET esfa_status = '2' ")
+                            ' or '0' when part of the deposit is left unapplied or on failure, takes
+                            ' the row out of that count.
+                            sbMsg.Append(" SET esfa_status = '" & If(pending > 0, "0", "2") & "' ")
                             ' Single quotes are stripped so the text cannot end the SQL literal,
                             ' and Mid keeps at most 1000 characters.
                             sbMsg.Append(" ,comments = '" & Mid(retDep.Replace("'", ""), 1, 1000) & "' ")
@@ -757,29 +757,32 @@ Public Class Sapb1
                 oBop.CardCode = thePayment.Item("card_code").ToString.Trim
                 ' The pay-to code is fixed here, while SendPaymentSubDep reads it from PymtCode.
                 oBop.PayToCode = "FACTURACION"
+                ' Cash, check and deposit rows each apply one invoice line, numbered across the three.
+                Dim invoiceLine As Integer = 0
                 If Not thePaymentCash Is Nothing Then
                     If thePaymentCash.Rows.Count > 0 Then
                         MyLog.Log("CashPayments " & thePaymentCash.Rows.Count.ToString)
                         Dim iiz As Integer = 0
                         oBop.CashAccount = glAccount
                         ' CashSum starts at 0 and grows by each rounded sum_applied, so it equals
-                        ' the sum of the invoice lines. For example, 100.004 and 50.006 at
-                        ' precision 2 give 100.00 + 50.01 = 150.01.
+                        ' the sum of the cash and deposit invoice lines. For example, 100.004 and
+                        ' 50.006 at precision 2 give 100.00 + 50.01 = 150.01.
                         oBop.CashSum = 0
                         oBop.Remarks = thePaymentCash.Rows(0).Item("DEP_SERIE") & "|" & thePaymentCash.Rows(iiz).Item("DEP_DOC_NUM")
                         oBop.JournalRemarks = comments
                         oBop.Reference1 = Mid(depositBol, 1, 8)
                         oBop.CounterReference = Mid(depositBol, 1, 8)
                         Do While iiz <= thePaymentCash.Rows.Count - 1
-                            If iiz > 0 Then
-                                ' Add() appends an invoice line, and SetCurrentLine(iiz) moves to
-                                ' it, so line iiz matches row iiz.
+                            If invoiceLine > 0 Then
+                                ' Add() appends an invoice line, and SetCurrentLine(invoiceLine)
+                                ' moves to it.
                                 oBop.Invoices.Add()
-                                oBop.Invoices.SetCurrentLine(iiz)
+                                oBop.Invoices.SetCurrentLine(invoiceLine)
                             End If
                             oBop.CashSum += Math.Round(thePaymentCash.Rows(iiz).Item("sum_applied"), pymtPrecision)
                             oBop.Invoices.DocEntry = CInt(thePaymentCash.Rows(iiz).Item("VM_REFERENCE"))
                             oBop.Invoices.SumApplied = Math.Round(thePaymentCash.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            invoiceLine += 1
                             iiz = iiz + 1
                         Loop
                     End If
@@ -789,7 +792,18 @@ Public Class Sapb1
                         MyLog.Log("CheckPayments " & thePaymentChecks.Rows.Count.ToString)
                         Dim iiz As Integer = 0
                         Do While iiz <= thePaymentChecks.Rows.Count - 1
+                            If iiz > 0 Then
+                                oBop.Checks.Add()
+                                oBop.Checks.SetCurrentLine(iiz)
+                            End If
                             oBop.Checks.CheckSum = Math.Round(thePaymentChecks.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            If invoiceLine > 0 Then
+                                oBop.Invoices.Add()
+                                oBop.Invoices.SetCurrentLine(invoiceLine)
+                            End If
+                            oBop.Invoices.DocEntry = CInt(thePaymentChecks.Rows(iiz).Item("VM_REFERENCE"))
+                            oBop.Invoices.SumApplied = Math.Round(thePaymentChecks.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            invoiceLine += 1
                             iiz = iiz + 1
                         Loop
                     End If
@@ -799,19 +813,19 @@ Public Class Sapb1
                         MyLog.Log("DepositPayments " & thePaymentDeposits.Rows.Count.ToString)
                         Dim iiz As Integer = 0
                         oBop.CashAccount = glAccount
-                        oBop.CashSum = 0
                         oBop.Remarks = thePaymentDeposits.Rows(iiz).Item("DEP_SERIE") & "|" & thePaymentDeposits.Rows(iiz).Item("DEP_DOC_NUM")
                         oBop.JournalRemarks = comments
                         oBop.Reference1 = Mid(depositBol, 1, 8)
                         oBop.CounterReference = Mid(depositBol, 1, 8)
                         Do While iiz <= thePaymentDeposits.Rows.Count - 1
-                            If iiz > 0 Then
+                            If invoiceLine > 0 Then
                                 oBop.Invoices.Add()
-                                oBop.Invoices.SetCurrentLine(iiz)
+                                oBop.Invoices.SetCurrentLine(invoiceLine)
                             End If
                             oBop.CashSum += Math.Round(thePaymentDeposits.Rows(iiz).Item("sum_applied"), pymtPrecision)
                             oBop.Invoices.DocEntry = CInt(thePaymentDeposits.Rows(iiz).Item("VM_REFERENCE"))
                             oBop.Invoices.SumApplied = Math.Round(thePaymentDeposits.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            invoiceLine += 1
                             iiz = iiz + 1
                         Loop
                     End If
@@ -1009,9 +1023,9 @@ Public Class Sapb1
             sbMsg.Append("  (SELECT  SERIE_NUM from " & ConfigurationManager.AppSettings("eSFADB") & ".dbo.T_INV_SERIE_X_ROW ")
             sbMsg.Append("  where DOC_ENTRY = " & SqlInteger(docEntry))
             sbMsg.Append("  and LINE_NUM = " & SqlInteger(lineNum) & ") ")
-            _startTime = Now
+            Dim startTime As Date = Now
             dats.Tables.Add(Me.DBManager.GetDatatable(sbMsg.ToString, False, "t_serials"))
-            _elapsedTime = Now.Subtract(_startTime)
+            _elapsedTime = Now.Subtract(startTime)
             MyLog.Log("getLineSerials|" & _elapsedTime.TotalSeconds.ToString & "|" & sbMsg.ToString)
         Catch ex As Exception
             dats = Nothing
@@ -1107,9 +1121,9 @@ Public Class Sapb1
         sqlstring = "SELECT u_codagencia  " & _
                     " from " & ConfigurationManager.AppSettings("DIdbName") & ".dbo.ocrd " & _
                     " where cardcode = '" & SqlText(cardcode) & "'"
-        _startTime = Now
+        Dim startTime As Date = Now
         proyecto = GetSingleValue(sqlstring)
-        _elapsedTime = Now.Subtract(_startTime)
+        _elapsedTime = Now.Subtract(startTime)
         MyLog.Log("getSapProject|" & _elapsedTime.TotalSeconds.ToString & "|" & sqlstring)
         Return proyecto
     End Function
