@@ -93,9 +93,9 @@ Public Class Sapb1
                         If accumBal >= drDep("cash_sum") Then
                             Dim pending As Double
                             pending = drDep("cash_sum")
-                            Dim str1 As String, str2 As String
-                            str1 = ""
-                            str2 = ""
+                            Dim paidInvoices As String, separator As String
+                            paidInvoices = ""
+                            separator = ""
                             MyLog.Log("Deposito " & drDep("bank_id") & " " & drDep("account_num") & " " & drDep("receipt_num") & " " & pending.ToString)
                             Dim oldfactserie As String, oldfactnumber As String
                             oldfactserie = ""
@@ -158,10 +158,10 @@ Public Class Sapb1
                                     ' Builds one "serie-number amount key" entry per paid invoice,
                                     ' joined by "|", for example "A-100 300 4521|A-101 200 4522".
                                     ' The key stays "0" when every attempt failed.
-                                    str1 = str1 & str2 & drFact("inv_serie") & "-" & drFact("inv_doc_num") & " " & totapply.ToString & " " & retValue
+                                    paidInvoices = paidInvoices & separator & drFact("inv_serie") & "-" & drFact("inv_doc_num") & " " & totapply.ToString & " " & retValue
                                     oldfactserie = drFact("inv_serie").ToString
                                     oldfactnumber = drFact("inv_doc_num").ToString
-                                    str2 = "|"
+                                    separator = "|"
                                     ' totapply is subtracted only when its payment was posted, so
                                     ' later invoices receive what remains of the deposit.
                                     If retValue <> "0" Then pending = pending - totapply
@@ -176,9 +176,9 @@ Public Class Sapb1
                             ' route account, and the deposit then moves the cash from that same
                             ' route account (its AllocationAccount) to the GL account.
                             If ConfigurationManager.AppSettings("PostDeposit") = "1" Then
-                                retDep = str1 & "|" & DoDepositsubd(drDep)
+                                retDep = paidInvoices & "|" & DoDepositsubd(drDep)
                             Else
-                                retDep = str1 & "|NA"
+                                retDep = paidInvoices & "|NA"
                             End If
 
                             sbMsg.Length = 0
@@ -266,14 +266,14 @@ Public Class Sapb1
             oDeposit.TotalLC = drdep("Amount")
             oDeposit.JournalRemarks = drdep("receipt_num").ToString
 
-            Dim receiptLast9 As String
-            receiptLast9 = drdep("receipt_num").ToString.Trim
+            Dim receiptNum As String
+            receiptNum = drdep("receipt_num").ToString.Trim
             ' BankReference keeps at most the last 11 characters of the trimmed receipt number.
             ' For example, "ABC123456789012" (15 characters) becomes "23456789012".
-            If receiptLast9.Length > 11 Then
-                oDeposit.BankReference = receiptLast9.Substring(receiptLast9.Length - 11)
+            If receiptNum.Length > 11 Then
+                oDeposit.BankReference = receiptNum.Substring(receiptNum.Length - 11)
             Else
-                oDeposit.BankReference = receiptLast9
+                oDeposit.BankReference = receiptNum
             End If
             oDeposit.Bank = drdep("BANK_ID").ToString
             oDeposit.BankAccountNum = drdep("ACCOUNT_NUM")
