@@ -600,7 +600,7 @@ Public Class Sapb1
                         If theInvoice.Item("canceled") = "N" Then
                             Dim ii As Integer = 0
                             Dim dtSerials As DataSet
-                            Dim oo As Integer
+                            Dim serialIndex As Integer
                             Do While ii < theInvoiceDetail.Rows.Count
                                 If ii > 0 Then
                                     oBop.Lines.Add()
@@ -621,12 +621,12 @@ Public Class Sapb1
                                 If CountLineSerials(theInvoice.Item("doc_entry"), theInvoiceDetail.Rows(ii).Item("line_num")).Trim <> "0" Then
                                     dtSerials = Me.GetLineSerials(theInvoice.Item("doc_entry"), theInvoiceDetail.Rows(ii).Item("line_num"), theInvoiceDetail.Rows(ii).Item("whs_code"), theInvoiceDetail.Rows(ii).Item("item_code"))
                                     If dtSerials.Tables("t_serials").Rows.Count > 0 Then
-                                        oo = 0
+                                        serialIndex = 0
                                         For Each drSerial As DataRow In dtSerials.Tables("t_serials").Rows
                                             ' As with Lines, the first serial entry already
                                             ' exists, and Add() is needed only for the second and
                                             ' later serials.
-                                            If oo > 0 Then
+                                            If serialIndex > 0 Then
                                                 oBop.Lines.SerialNumbers.Add()
                                             End If
                                             ' BaseLineNumber ties the serial to the document line
@@ -634,7 +634,7 @@ Public Class Sapb1
                                             oBop.Lines.SerialNumbers.BaseLineNumber = ii
                                             oBop.Lines.SerialNumbers.InternalSerialNumber = drSerial.Item("SERIE_NUM")
                                             oBop.Lines.SerialNumbers.SystemSerialNumber = drSerial.Item("ERP_SERIAL")
-                                            oo += 1
+                                            serialIndex += 1
                                         Next
                                     End If
                                 End If 'cuenta seriales
@@ -762,71 +762,71 @@ Public Class Sapb1
                 If Not thePaymentCash Is Nothing Then
                     If thePaymentCash.Rows.Count > 0 Then
                         MyLog.Log("CashPayments " & thePaymentCash.Rows.Count.ToString)
-                        Dim iiz As Integer = 0
+                        Dim rowIndex As Integer = 0
                         oBop.CashAccount = glAccount
                         ' CashSum starts at 0 and grows by each rounded sum_applied, so it equals
                         ' the sum of the cash and deposit invoice lines. For example, 100.004 and
                         ' 50.006 at precision 2 give 100.00 + 50.01 = 150.01.
                         oBop.CashSum = 0
-                        oBop.Remarks = thePaymentCash.Rows(0).Item("DEP_SERIE") & "|" & thePaymentCash.Rows(iiz).Item("DEP_DOC_NUM")
+                        oBop.Remarks = thePaymentCash.Rows(0).Item("DEP_SERIE") & "|" & thePaymentCash.Rows(rowIndex).Item("DEP_DOC_NUM")
                         oBop.JournalRemarks = comments
                         oBop.Reference1 = Mid(depositBol, 1, 8)
                         oBop.CounterReference = Mid(depositBol, 1, 8)
-                        Do While iiz <= thePaymentCash.Rows.Count - 1
+                        Do While rowIndex <= thePaymentCash.Rows.Count - 1
                             If invoiceLine > 0 Then
                                 ' Add() appends an invoice line, and SetCurrentLine(invoiceLine)
                                 ' moves to it.
                                 oBop.Invoices.Add()
                                 oBop.Invoices.SetCurrentLine(invoiceLine)
                             End If
-                            oBop.CashSum += Math.Round(thePaymentCash.Rows(iiz).Item("sum_applied"), pymtPrecision)
-                            oBop.Invoices.DocEntry = CInt(thePaymentCash.Rows(iiz).Item("VM_REFERENCE"))
-                            oBop.Invoices.SumApplied = Math.Round(thePaymentCash.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            oBop.CashSum += Math.Round(thePaymentCash.Rows(rowIndex).Item("sum_applied"), pymtPrecision)
+                            oBop.Invoices.DocEntry = CInt(thePaymentCash.Rows(rowIndex).Item("VM_REFERENCE"))
+                            oBop.Invoices.SumApplied = Math.Round(thePaymentCash.Rows(rowIndex).Item("sum_applied"), pymtPrecision)
                             invoiceLine += 1
-                            iiz = iiz + 1
+                            rowIndex = rowIndex + 1
                         Loop
                     End If
                 End If
                 If Not thePaymentChecks Is Nothing Then
                     If thePaymentChecks.Rows.Count > 0 Then
                         MyLog.Log("CheckPayments " & thePaymentChecks.Rows.Count.ToString)
-                        Dim iiz As Integer = 0
-                        Do While iiz <= thePaymentChecks.Rows.Count - 1
-                            If iiz > 0 Then
+                        Dim rowIndex As Integer = 0
+                        Do While rowIndex <= thePaymentChecks.Rows.Count - 1
+                            If rowIndex > 0 Then
                                 oBop.Checks.Add()
-                                oBop.Checks.SetCurrentLine(iiz)
+                                oBop.Checks.SetCurrentLine(rowIndex)
                             End If
-                            oBop.Checks.CheckSum = Math.Round(thePaymentChecks.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            oBop.Checks.CheckSum = Math.Round(thePaymentChecks.Rows(rowIndex).Item("sum_applied"), pymtPrecision)
                             If invoiceLine > 0 Then
                                 oBop.Invoices.Add()
                                 oBop.Invoices.SetCurrentLine(invoiceLine)
                             End If
-                            oBop.Invoices.DocEntry = CInt(thePaymentChecks.Rows(iiz).Item("VM_REFERENCE"))
-                            oBop.Invoices.SumApplied = Math.Round(thePaymentChecks.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            oBop.Invoices.DocEntry = CInt(thePaymentChecks.Rows(rowIndex).Item("VM_REFERENCE"))
+                            oBop.Invoices.SumApplied = Math.Round(thePaymentChecks.Rows(rowIndex).Item("sum_applied"), pymtPrecision)
                             invoiceLine += 1
-                            iiz = iiz + 1
+                            rowIndex = rowIndex + 1
                         Loop
                     End If
                 End If
                 If Not thePaymentDeposits Is Nothing Then
                     If thePaymentDeposits.Rows.Count > 0 Then
                         MyLog.Log("DepositPayments " & thePaymentDeposits.Rows.Count.ToString)
-                        Dim iiz As Integer = 0
+                        Dim rowIndex As Integer = 0
                         oBop.CashAccount = glAccount
-                        oBop.Remarks = thePaymentDeposits.Rows(iiz).Item("DEP_SERIE") & "|" & thePaymentDeposits.Rows(iiz).Item("DEP_DOC_NUM")
+                        oBop.Remarks = thePaymentDeposits.Rows(rowIndex).Item("DEP_SERIE") & "|" & thePaymentDeposits.Rows(rowIndex).Item("DEP_DOC_NUM")
                         oBop.JournalRemarks = comments
                         oBop.Reference1 = Mid(depositBol, 1, 8)
                         oBop.CounterReference = Mid(depositBol, 1, 8)
-                        Do While iiz <= thePaymentDeposits.Rows.Count - 1
+                        Do While rowIndex <= thePaymentDeposits.Rows.Count - 1
                             If invoiceLine > 0 Then
                                 oBop.Invoices.Add()
                                 oBop.Invoices.SetCurrentLine(invoiceLine)
                             End If
-                            oBop.CashSum += Math.Round(thePaymentDeposits.Rows(iiz).Item("sum_applied"), pymtPrecision)
-                            oBop.Invoices.DocEntry = CInt(thePaymentDeposits.Rows(iiz).Item("VM_REFERENCE"))
-                            oBop.Invoices.SumApplied = Math.Round(thePaymentDeposits.Rows(iiz).Item("sum_applied"), pymtPrecision)
+                            oBop.CashSum += Math.Round(thePaymentDeposits.Rows(rowIndex).Item("sum_applied"), pymtPrecision)
+                            oBop.Invoices.DocEntry = CInt(thePaymentDeposits.Rows(rowIndex).Item("VM_REFERENCE"))
+                            oBop.Invoices.SumApplied = Math.Round(thePaymentDeposits.Rows(rowIndex).Item("sum_applied"), pymtPrecision)
                             invoiceLine += 1
-                            iiz = iiz + 1
+                            rowIndex = rowIndex + 1
                         Loop
                     End If
                 End If
