@@ -414,79 +414,75 @@ Public Class Sapb1
         Dim retVal As String = ""
         _startTime = Now
         Try
-            Try
-                If _erpConn.Connected Then
-                    Dim oBop As Documents
-                    oBop = _erpConn.GetBusinessObject(BoObjectTypes.oOrders)
-                    oBop.DocType = BoDocumentTypes.dDocument_Items
-                    ' Only an exact "Y" sets HandWritten; every other value gives tNO.
-                    If theSo.Item("hand_written") = "Y" Then
-                        oBop.HandWritten = BoYesNoEnum.tYES
-                    Else
-                        oBop.HandWritten = BoYesNoEnum.tNO
-                    End If
-                    oBop.DocDate = theSo.Item("doc_date")
-                    oBop.DocDueDate = theSo.Item("doc_due_date")
-                    oBop.TaxDate = theSo.Item("doc_date")
-                    oBop.SeriesString = ""
-                    ' NumAtCard is "series-doc_num", for example "A-1050", which links the ERP
-                    ' document to the field document.
-                    oBop.NumAtCard = theSo.Item("series") & "-" & theSo.Item("doc_num")
-                    oBop.UserFields.Fields.Item("U_codigoESFA").Value = theSo.Item("doc_num").ToString
-                    oBop.UserFields.Fields.Item("U_serieESFA").Value = theSo.Item("series")
+            If _erpConn.Connected Then
+                Dim oBop As Documents
+                oBop = _erpConn.GetBusinessObject(BoObjectTypes.oOrders)
+                oBop.DocType = BoDocumentTypes.dDocument_Items
+                ' Only an exact "Y" sets HandWritten; every other value gives tNO.
+                If theSo.Item("hand_written") = "Y" Then
+                    oBop.HandWritten = BoYesNoEnum.tYES
+                Else
+                    oBop.HandWritten = BoYesNoEnum.tNO
+                End If
+                oBop.DocDate = theSo.Item("doc_date")
+                oBop.DocDueDate = theSo.Item("doc_due_date")
+                oBop.TaxDate = theSo.Item("doc_date")
+                oBop.SeriesString = ""
+                ' NumAtCard is "series-doc_num", for example "A-1050", which links the ERP
+                ' document to the field document.
+                oBop.NumAtCard = theSo.Item("series") & "-" & theSo.Item("doc_num")
+                oBop.UserFields.Fields.Item("U_codigoESFA").Value = theSo.Item("doc_num").ToString
+                oBop.UserFields.Fields.Item("U_serieESFA").Value = theSo.Item("series")
 
-                    oBop.Comments = theSo.Item("comments") & ", serie: " & theSo.Item("series") & ", numero: " & theSo.Item("doc_num") & ", doc eSFA: " & theSo.Item("doc_entry")
-                    oBop.CardCode = theSo.Item("card_code")
-                    oBop.SalesPersonCode = theSo.Item("slp_code")
-                    If theSoDetail.Rows.Count > 0 Then
+                oBop.Comments = theSo.Item("comments") & ", serie: " & theSo.Item("series") & ", numero: " & theSo.Item("doc_num") & ", doc eSFA: " & theSo.Item("doc_entry")
+                oBop.CardCode = theSo.Item("card_code")
+                oBop.SalesPersonCode = theSo.Item("slp_code")
+                If theSoDetail.Rows.Count > 0 Then
 
-                        ' A canceled document is still posted, as a single CanceledItem line with
-                        ' quantity 1 and price 0 in the first detail row's warehouse. The outer
-                        ' Count > 0 check guarantees that row exists. With no detail rows at all,
-                        ' the document is added with no lines filled.
-                        If theSo.Item("canceled") = "N" Then
-                            For i As Integer = 0 To theSoDetail.Rows.Count - 1
-                                If i > 0 Then
-                                    oBop.Lines.Add()
-                                End If
-                                oBop.Lines.ItemCode = theSoDetail.Rows(i).Item("item_code")
-                                oBop.Lines.Quantity = theSoDetail.Rows(i).Item("quantity")
-                                ' PriceAfterVAT takes the gross price, and the net price follows
-                                ' from the tax code on the line.
-                                oBop.Lines.PriceAfterVAT = theSoDetail.Rows(i).Item("price")
-                                oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
-                                oBop.Lines.TaxLiable = BoYesNoEnum.tYES
-                                oBop.Lines.WTLiable = BoYesNoEnum.tYES
-                                oBop.Lines.WarehouseCode = theSoDetail.Rows(i).Item("whs_code")
-                            Next
-                        Else
-                            MyLog.Log("Esta orden esta ANULADA")
-                            oBop.Lines.ItemCode = ConfigurationManager.AppSettings("CanceledItem")
-                            oBop.Lines.Quantity = 1
-                            oBop.Lines.PriceAfterVAT = 0
+                    ' A canceled document is still posted, as a single CanceledItem line with
+                    ' quantity 1 and price 0 in the first detail row's warehouse. The outer
+                    ' Count > 0 check guarantees that row exists. With no detail rows at all,
+                    ' the document is added with no lines filled.
+                    If theSo.Item("canceled") = "N" Then
+                        For i As Integer = 0 To theSoDetail.Rows.Count - 1
+                            If i > 0 Then
+                                oBop.Lines.Add()
+                            End If
+                            oBop.Lines.ItemCode = theSoDetail.Rows(i).Item("item_code")
+                            oBop.Lines.Quantity = theSoDetail.Rows(i).Item("quantity")
+                            ' PriceAfterVAT takes the gross price, and the net price follows
+                            ' from the tax code on the line.
+                            oBop.Lines.PriceAfterVAT = theSoDetail.Rows(i).Item("price")
                             oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
                             oBop.Lines.TaxLiable = BoYesNoEnum.tYES
                             oBop.Lines.WTLiable = BoYesNoEnum.tYES
-                            oBop.Lines.WarehouseCode = theSoDetail.Rows(0).Item("whs_code")
-                        End If
-                    End If
-                    _lRetCode = oBop.Add()
-                    If _lRetCode <> 0 Then
-                        _erpConn.GetLastError(_lErrCode, _sErrMsg)
-                        retVal = "[1] Error |" & _sErrMsg
+                            oBop.Lines.WarehouseCode = theSoDetail.Rows(i).Item("whs_code")
+                        Next
                     Else
-                        Dim newEntry As String = ""
-                        _erpConn.GetNewObjectCode(newEntry)
-                        retVal = "[0] Orden enviada |" & newEntry
+                        MyLog.Log("Esta orden esta ANULADA")
+                        oBop.Lines.ItemCode = ConfigurationManager.AppSettings("CanceledItem")
+                        oBop.Lines.Quantity = 1
+                        oBop.Lines.PriceAfterVAT = 0
+                        oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
+                        oBop.Lines.TaxLiable = BoYesNoEnum.tYES
+                        oBop.Lines.WTLiable = BoYesNoEnum.tYES
+                        oBop.Lines.WarehouseCode = theSoDetail.Rows(0).Item("whs_code")
                     End If
-                    MyLog.Log(retVal)
                 End If
-            Catch ex As Exception
-                MyLog.LogError(ex, "sendSalesOrder")
-                retVal = "[1] " & ex.Message
-            End Try
-        Finally
-
+                _lRetCode = oBop.Add()
+                If _lRetCode <> 0 Then
+                    _erpConn.GetLastError(_lErrCode, _sErrMsg)
+                    retVal = "[1] Error |" & _sErrMsg
+                Else
+                    Dim newEntry As String = ""
+                    _erpConn.GetNewObjectCode(newEntry)
+                    retVal = "[0] Orden enviada |" & newEntry
+                End If
+                MyLog.Log(retVal)
+            End If
+        Catch ex As Exception
+            MyLog.LogError(ex, "sendSalesOrder")
+            retVal = "[1] " & ex.Message
         End Try
         _elapsedTime = Now.Subtract(_startTime)
         WriteToUi(retVal & " elapsed time: " & _elapsedTime.TotalSeconds.ToString & " sec")
@@ -559,115 +555,111 @@ Public Class Sapb1
         Dim retVal As String = ""
         _startTime = Now
         Try
-            Try
-                If _erpConn.Connected Then
-                    Dim sfaProject As String = GetSapProject(theInvoice.Item("card_code"))
-                    Dim serie As Long
-                    Dim oBop As Documents
-                    oBop = _erpConn.GetBusinessObject(BoObjectTypes.oInvoices)
-                    oBop.DocType = BoDocumentTypes.dDocument_Items
-                    If theInvoice.Item("hand_written") = "Y" Then
-                        oBop.HandWritten = BoYesNoEnum.tYES
-                    Else
-                        oBop.HandWritten = BoYesNoEnum.tNO
-                    End If
-                    oBop.DocDate = theInvoice.Item("doc_date")
-                    oBop.DocDueDate = theInvoice.Item("doc_due_date")
-                    oBop.TaxDate = theInvoice.Item("doc_date")
-                    ' GetSapSerie applies CLng to the lookup result, so a route with no series
-                    ' mapping throws and the invoice returns "[1]" from the inner Catch.
-                    serie = GetSapSerie(theInvoice.Item("route_id"), theInvoice.Item("system_company_id"))
-                    oBop.Series = serie
-                    oBop.SeriesString = ""
-                    oBop.NumAtCard = theInvoice.Item("series") & "-" & theInvoice.Item("doc_num")
-                    oBop.UserFields.Fields.Item("U_codigoESFA").Value = theInvoice.Item("doc_num").ToString
-                    oBop.UserFields.Fields.Item("U_serieESFA").Value = theInvoice.Item("series")
-                    oBop.Comments = theInvoice.Item("comments") & ", serie: " & theInvoice.Item("series") & ", numero: " & theInvoice.Item("doc_num") & ", doc eSFA: " & theInvoice.Item("doc_entry")
-                    oBop.CardCode = theInvoice.Item("card_code")
-                    oBop.SalesPersonCode = theInvoice.Item("slp_code")
-                    ' object_type -19 posts a debit memo. Its series comes from DalreliaMSeries
-                    ' and replaces the route series set above. It gets no project, and its lines
-                    ' are not tax liable.
-                    If theInvoice.Item("object_type") = -19 Then
-                        oBop.DocumentSubType = BoDocumentSubType.bod_DebitMemo
-                        oBop.Series = ConfigurationManager.AppSettings("DalreliaMSeries")
-                    Else
-                        ' The project comes from the customer's u_codagencia and is set only when
-                        ' it is not empty, both on the header and on each line below.
-                        If sfaProject <> "" Then oBop.Project = sfaProject
-                    End If
-                    If theInvoiceDetail.Rows.Count > 0 Then
-                        If theInvoice.Item("canceled") = "N" Then
-                            Dim ii As Integer = 0
-                            Dim dtSerials As DataSet
-                            Dim serialIndex As Integer
-                            Do While ii < theInvoiceDetail.Rows.Count
-                                If ii > 0 Then
-                                    oBop.Lines.Add()
-                                End If
-                                oBop.Lines.ItemCode = theInvoiceDetail.Rows(ii).Item("item_code")
-                                oBop.Lines.Quantity = theInvoiceDetail.Rows(ii).Item("quantity")
-                                oBop.Lines.PriceAfterVAT = theInvoiceDetail.Rows(ii).Item("price")
-                                oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
-                                If theInvoice.Item("object_type") = -19 Then
-                                    oBop.Lines.TaxLiable = BoYesNoEnum.tNO
-                                Else
-                                    oBop.Lines.TaxLiable = BoYesNoEnum.tYES
-                                End If
-                                oBop.Lines.WTLiable = BoYesNoEnum.tYES
-                                oBop.Lines.WarehouseCode = theInvoiceDetail.Rows(ii).Item("whs_code")
-                                If sfaProject <> "" Then oBop.Lines.ProjectCode = sfaProject
-                                'seriales
-                                If CountLineSerials(theInvoice.Item("doc_entry"), theInvoiceDetail.Rows(ii).Item("line_num")).Trim <> "0" Then
-                                    dtSerials = Me.GetLineSerials(theInvoice.Item("doc_entry"), theInvoiceDetail.Rows(ii).Item("line_num"), theInvoiceDetail.Rows(ii).Item("whs_code"), theInvoiceDetail.Rows(ii).Item("item_code"))
-                                    If dtSerials.Tables("t_serials").Rows.Count > 0 Then
-                                        serialIndex = 0
-                                        For Each drSerial As DataRow In dtSerials.Tables("t_serials").Rows
-                                            ' As with Lines, the first serial entry already
-                                            ' exists, and Add() is needed only for the second and
-                                            ' later serials.
-                                            If serialIndex > 0 Then
-                                                oBop.Lines.SerialNumbers.Add()
-                                            End If
-                                            ' BaseLineNumber ties the serial to the document line
-                                            ' now being filled, which has index ii.
-                                            oBop.Lines.SerialNumbers.BaseLineNumber = ii
-                                            oBop.Lines.SerialNumbers.InternalSerialNumber = drSerial.Item("SERIE_NUM")
-                                            oBop.Lines.SerialNumbers.SystemSerialNumber = drSerial.Item("ERP_SERIAL")
-                                            serialIndex += 1
-                                        Next
-                                    End If
-                                End If 'cuenta seriales
-                                ii += 1
-                            Loop
-                        Else
-                            MyLog.Log("Esta Factura esta ANULADA")
-                            oBop.Lines.ItemCode = ConfigurationManager.AppSettings("CanceledItem")
-                            oBop.Lines.Quantity = 1
-                            oBop.Lines.PriceAfterVAT = 0
-                            oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
-                            oBop.Lines.TaxLiable = BoYesNoEnum.tYES
-                            oBop.Lines.WTLiable = BoYesNoEnum.tYES
-                            oBop.Lines.WarehouseCode = theInvoiceDetail.Rows(0).Item("whs_code")
-                        End If
-                    End If
-                    _lRetCode = oBop.Add()
-                    If _lRetCode <> 0 Then
-                        _erpConn.GetLastError(_lErrCode, _sErrMsg)
-                        retVal = "[1] Error |" & _sErrMsg
-                    Else
-                        Dim newEntry As String = ""
-                        _erpConn.GetNewObjectCode(newEntry)
-                        retVal = "[0] Factura enviada |" & newEntry
-                    End If
-                    MyLog.Log(retVal)
+            If _erpConn.Connected Then
+                Dim sfaProject As String = GetSapProject(theInvoice.Item("card_code"))
+                Dim serie As Long
+                Dim oBop As Documents
+                oBop = _erpConn.GetBusinessObject(BoObjectTypes.oInvoices)
+                oBop.DocType = BoDocumentTypes.dDocument_Items
+                If theInvoice.Item("hand_written") = "Y" Then
+                    oBop.HandWritten = BoYesNoEnum.tYES
+                Else
+                    oBop.HandWritten = BoYesNoEnum.tNO
                 End If
-            Catch ex As Exception
-                MyLog.LogError(ex, "sendInvoice")
-                retVal = "[1] " & ex.Message
-            End Try
-        Finally
-
+                oBop.DocDate = theInvoice.Item("doc_date")
+                oBop.DocDueDate = theInvoice.Item("doc_due_date")
+                oBop.TaxDate = theInvoice.Item("doc_date")
+                ' GetSapSerie applies CLng to the lookup result, so a route with no series
+                ' mapping throws and the invoice returns "[1]" from the inner Catch.
+                serie = GetSapSerie(theInvoice.Item("route_id"), theInvoice.Item("system_company_id"))
+                oBop.Series = serie
+                oBop.SeriesString = ""
+                oBop.NumAtCard = theInvoice.Item("series") & "-" & theInvoice.Item("doc_num")
+                oBop.UserFields.Fields.Item("U_codigoESFA").Value = theInvoice.Item("doc_num").ToString
+                oBop.UserFields.Fields.Item("U_serieESFA").Value = theInvoice.Item("series")
+                oBop.Comments = theInvoice.Item("comments") & ", serie: " & theInvoice.Item("series") & ", numero: " & theInvoice.Item("doc_num") & ", doc eSFA: " & theInvoice.Item("doc_entry")
+                oBop.CardCode = theInvoice.Item("card_code")
+                oBop.SalesPersonCode = theInvoice.Item("slp_code")
+                ' object_type -19 posts a debit memo. Its series comes from DalreliaMSeries
+                ' and replaces the route series set above. It gets no project, and its lines
+                ' are not tax liable.
+                If theInvoice.Item("object_type") = -19 Then
+                    oBop.DocumentSubType = BoDocumentSubType.bod_DebitMemo
+                    oBop.Series = ConfigurationManager.AppSettings("DalreliaMSeries")
+                Else
+                    ' The project comes from the customer's u_codagencia and is set only when
+                    ' it is not empty, both on the header and on each line below.
+                    If sfaProject <> "" Then oBop.Project = sfaProject
+                End If
+                If theInvoiceDetail.Rows.Count > 0 Then
+                    If theInvoice.Item("canceled") = "N" Then
+                        Dim ii As Integer = 0
+                        Dim dtSerials As DataSet
+                        Dim serialIndex As Integer
+                        Do While ii < theInvoiceDetail.Rows.Count
+                            If ii > 0 Then
+                                oBop.Lines.Add()
+                            End If
+                            oBop.Lines.ItemCode = theInvoiceDetail.Rows(ii).Item("item_code")
+                            oBop.Lines.Quantity = theInvoiceDetail.Rows(ii).Item("quantity")
+                            oBop.Lines.PriceAfterVAT = theInvoiceDetail.Rows(ii).Item("price")
+                            oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
+                            If theInvoice.Item("object_type") = -19 Then
+                                oBop.Lines.TaxLiable = BoYesNoEnum.tNO
+                            Else
+                                oBop.Lines.TaxLiable = BoYesNoEnum.tYES
+                            End If
+                            oBop.Lines.WTLiable = BoYesNoEnum.tYES
+                            oBop.Lines.WarehouseCode = theInvoiceDetail.Rows(ii).Item("whs_code")
+                            If sfaProject <> "" Then oBop.Lines.ProjectCode = sfaProject
+                            'seriales
+                            If CountLineSerials(theInvoice.Item("doc_entry"), theInvoiceDetail.Rows(ii).Item("line_num")).Trim <> "0" Then
+                                dtSerials = Me.GetLineSerials(theInvoice.Item("doc_entry"), theInvoiceDetail.Rows(ii).Item("line_num"), theInvoiceDetail.Rows(ii).Item("whs_code"), theInvoiceDetail.Rows(ii).Item("item_code"))
+                                If dtSerials.Tables("t_serials").Rows.Count > 0 Then
+                                    serialIndex = 0
+                                    For Each drSerial As DataRow In dtSerials.Tables("t_serials").Rows
+                                        ' As with Lines, the first serial entry already
+                                        ' exists, and Add() is needed only for the second and
+                                        ' later serials.
+                                        If serialIndex > 0 Then
+                                            oBop.Lines.SerialNumbers.Add()
+                                        End If
+                                        ' BaseLineNumber ties the serial to the document line
+                                        ' now being filled, which has index ii.
+                                        oBop.Lines.SerialNumbers.BaseLineNumber = ii
+                                        oBop.Lines.SerialNumbers.InternalSerialNumber = drSerial.Item("SERIE_NUM")
+                                        oBop.Lines.SerialNumbers.SystemSerialNumber = drSerial.Item("ERP_SERIAL")
+                                        serialIndex += 1
+                                    Next
+                                End If
+                            End If 'cuenta seriales
+                            ii += 1
+                        Loop
+                    Else
+                        MyLog.Log("Esta Factura esta ANULADA")
+                        oBop.Lines.ItemCode = ConfigurationManager.AppSettings("CanceledItem")
+                        oBop.Lines.Quantity = 1
+                        oBop.Lines.PriceAfterVAT = 0
+                        oBop.Lines.TaxCode = ConfigurationManager.AppSettings("erpTaxCode")
+                        oBop.Lines.TaxLiable = BoYesNoEnum.tYES
+                        oBop.Lines.WTLiable = BoYesNoEnum.tYES
+                        oBop.Lines.WarehouseCode = theInvoiceDetail.Rows(0).Item("whs_code")
+                    End If
+                End If
+                _lRetCode = oBop.Add()
+                If _lRetCode <> 0 Then
+                    _erpConn.GetLastError(_lErrCode, _sErrMsg)
+                    retVal = "[1] Error |" & _sErrMsg
+                Else
+                    Dim newEntry As String = ""
+                    _erpConn.GetNewObjectCode(newEntry)
+                    retVal = "[0] Factura enviada |" & newEntry
+                End If
+                MyLog.Log(retVal)
+            End If
+        Catch ex As Exception
+            MyLog.LogError(ex, "sendInvoice")
+            retVal = "[1] " & ex.Message
         End Try
         _elapsedTime = Now.Subtract(_startTime)
         WriteToUi(retVal & " elapsed time: " & _elapsedTime.TotalSeconds.ToString & " sec")
@@ -1030,7 +1022,7 @@ Public Class Sapb1
         Catch ex As Exception
             dats = Nothing
         End Try
-        Return (dats)
+        Return dats
     End Function
 
     Friend Function GetSapSerie(ByVal theRouteId As String, ByVal theCompanyId As String) As Long
@@ -1098,7 +1090,7 @@ Public Class Sapb1
                 ' PendingSalesOrders follows the same rule as PendingInvoices: it must be a comma
                 ' list of SQL literals.
                 sqlstring = "select COUNT(*) from " & ConfigurationManager.AppSettings("eSFADB") & ".dbo.t_sale_order where esfa_status in (" & ConfigurationManager.AppSettings("PendingSalesOrders") & ") "
-                MyLog.Log("SomethingToDo|" & sqlstring.ToString())
+                MyLog.Log("SomethingToDo|" & sqlstring)
                 If GetSingleValue(sqlstring) <> "0" Then
                     retValue = True
                 End If
